@@ -3,7 +3,15 @@ Imports System.Windows.Data
 Imports System.Windows.Media
 
 Public Class BoolToTXBkGdConverter
+    Inherits Windows.Markup.MarkupExtension
     Implements IValueConverter
+
+    ''' <summary>
+    ''' Lets the XAML name the converter as a markup extension.
+    ''' </summary>
+    Public Overrides Function ProvideValue(serviceProvider As IServiceProvider) As Object
+        Return Me
+    End Function
 
     Public Function Convert(ByVal value As Object, ByVal targetType As Type, ByVal parameter As Object, ByVal culture As CultureInfo) As Object Implements IValueConverter.Convert
         Dim rv As Object
@@ -41,7 +49,15 @@ Public Class BoolToTXBkGdConverter
 End Class
 
 Public Class BoolToRXBkGdConverter
+    Inherits Windows.Markup.MarkupExtension
     Implements IValueConverter
+
+    ''' <summary>
+    ''' Lets the XAML name the converter as a markup extension.
+    ''' </summary>
+    Public Overrides Function ProvideValue(serviceProvider As IServiceProvider) As Object
+        Return Me
+    End Function
 
     Public Function Convert(ByVal value As Object, ByVal targetType As Type, ByVal parameter As Object, ByVal culture As CultureInfo) As Object Implements IValueConverter.Convert
         Dim rv As Object
