@@ -7,16 +7,6 @@ Imports System.Security.Cryptography
 Class XmlDocumentEncrypt
     Inherits XmlDocument
 
-    Private Function AddTerm(node As XmlNode) As String
-        Dim str As String = ""
-        str &= "<" & node.Name & ">" & node.InnerText
-        For Each nde As XmlNode In node.ChildNodes
-            str &= AddTerm(nde)
-        Next
-        str &= "</" & node.Name & ">"
-        Return str
-    End Function
-
     Private Function Encrypt(c As String) As String
         Return c
     End Function
@@ -30,12 +20,7 @@ Class XmlDocumentEncrypt
 
         Dim strms As List(Of MemoryStream) = New List(Of MemoryStream)
         For Each nde As XmlNode In root.ChildNodes
-            Dim str As String = ""
-            str &= "<" & nde.Name & ">" & nde.InnerText
-            For Each dnde As XmlNode In nde.ChildNodes
-                str &= AddTerm(dnde)
-            Next
-            str &= "</" & nde.Name & ">"
+            Dim str As String = nde.OuterXml
 
             If (str <> "") Then
                 Dim strm = New MemoryStream()
