@@ -1,4 +1,3 @@
-Imports System.ComponentModel
 Imports System.Xml
 Imports Universal_PIM_Calculator
 Imports Xunit
