@@ -42,6 +42,7 @@ Class XmlDocumentEncrypt
         fs.Flush()
 
         fs.Close()
+        Return True
     End Function
 
     ''' <summary>
@@ -79,7 +80,7 @@ Class XmlDocumentEncrypt
         Me.XmlResolver = Nothing
         Me.LoadXml(String.Format("<root>{0}</root>", Decrypt(b2)))
 
-        Return 0
+        Return True
 
     End Function
 

@@ -8,9 +8,9 @@ Public Class XmlDocumentEncryptTests
         Dim plan As XmlDocumentEncrypt = ShippedFilesTests.LoadShipped("Default")
         Dim tmp As String = Path.GetTempFileName()
         Try
-            plan.Save(tmp)
+            Assert.True(plan.Save(tmp))
             Dim back As New XmlDocumentEncrypt()
-            back.Load(tmp)
+            Assert.True(back.Load(tmp))
             Assert.Equal(plan.LastChild.OuterXml, back.LastChild.OuterXml)
             Assert.Equal(plan.LastChild.ChildNodes.Count, File.ReadAllLines(tmp).Length)
         Finally
