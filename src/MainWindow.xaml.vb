@@ -721,7 +721,7 @@ Class MainWindow
                     End If
 
                     ' Checked once per product per receive block, so Stop takes effect inside the
-                    ' current combination.
+                    ' current combination; DoWork then leaves its loops.
                     If bgWorker IsNot Nothing Then
 
                         If bgWorker.CancellationPending = True Then
@@ -784,7 +784,7 @@ Class MainWindow
                                 lst.Add(BandList(a).TxBand)
                                 lst.Add(BandList(b).TxBand)
                                 Dim imdblocklst As List(Of IMDBlock) = GetIMDBlocks(lst)
-                                CalIMDBlocks(imdblocklst, e)
+                                CalIMDBlocks(imdblocklst, e) : If e.Cancel Then Exit Sub
                             End If
                         Next
                     End If
@@ -801,7 +801,7 @@ Class MainWindow
                                         lst.Add(BandList(b).TxBand)
                                         lst.Add(BandList(c).TxBand)
                                         Dim imdblocklst As List(Of IMDBlock) = GetIMDBlocks(lst)
-                                        CalIMDBlocks(imdblocklst, e)
+                                        CalIMDBlocks(imdblocklst, e) : If e.Cancel Then Exit Sub
                                     End If
                                 Next
                             End If
@@ -823,7 +823,7 @@ Class MainWindow
                                                 lst.Add(BandList(c).TxBand)
                                                 lst.Add(BandList(d).TxBand)
                                                 Dim imdblocklst As List(Of IMDBlock) = GetIMDBlocks(lst)
-                                                CalIMDBlocks(imdblocklst, e)
+                                                CalIMDBlocks(imdblocklst, e) : If e.Cancel Then Exit Sub
                                             End If
                                         Next
                                     End If
@@ -850,7 +850,7 @@ Class MainWindow
                                                         lst.Add(BandList(d).TxBand)
                                                         lst.Add(BandList(f).TxBand)
                                                         Dim imdblocklst As List(Of IMDBlock) = GetIMDBlocks(lst)
-                                                        CalIMDBlocks(imdblocklst, e)
+                                                        CalIMDBlocks(imdblocklst, e) : If e.Cancel Then Exit Sub
                                                     End If
                                                 Next
                                             End If
@@ -877,6 +877,7 @@ Class MainWindow
             End If
         ElseIf Not (e.Error Is Nothing) Then
             MsgBox("Error:" & e.Error.Message)
+            PosCal()
         Else
             Me.txtnumhits.Text = hx
             hx = 0
