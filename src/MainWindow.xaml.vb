@@ -459,7 +459,7 @@ Class MainWindow
 
     ''' <summary>
     ''' Start buttons stay disabled until PosCal, because RunWorkerAsync throws while the worker is
-    ''' busy.
+    ''' busy. Customize and Recall would rebuild BandList under the worker.
     ''' </summary>
     Private Sub PreCal()
         Me.btnstart2.IsEnabled = False
@@ -468,6 +468,8 @@ Class MainWindow
         Me.btnstart5.IsEnabled = False
         Me.btnreset.IsEnabled = False
         Me.btnfile.IsEnabled = False
+        Me.btnCustomize.IsEnabled = False
+        Me.btnRecall.IsEnabled = False
         Me.btncancel.IsEnabled = True
         Me.txtnumhits.Text = ""
         Me.DataCollection()
@@ -480,6 +482,8 @@ Class MainWindow
         Me.btnstart5.IsEnabled = True
         Me.btnreset.IsEnabled = True
         Me.btnfile.IsEnabled = True
+        Me.btnCustomize.IsEnabled = True
+        Me.btnRecall.IsEnabled = True
         Me.btncancel.IsEnabled = False
     End Sub
 
@@ -491,7 +495,8 @@ Class MainWindow
     Private Sub WrPl_Click(sender As Object, e As RoutedEventArgs)
 
         Dim bx As Button = TryCast(e.Source, Button)
-        If bx Is Nothing = False Then
+        ' While the worker runs, a click would clear BandList and the hit counts it reads.
+        If bx Is Nothing = False AndAlso Not bgWorker.IsBusy Then
             If bx.Tag = "FDD" Then
                 ' Compared by reference, so the toggle advances only if the converters return the
                 ' Brushes instances themselves.
@@ -1085,6 +1090,11 @@ Class MainWindow
     Private Sub TabCtrl_SelectionChanged(sender As Object, e As SelectionChangedEventArgs)
         If (TabCtrl.Items.Count = 0 Or TabCtrl.SelectedIndex < 0) Then
             Return
+        End If
+
+        ' A switch during a run would reset the blocks the worker reads, so it is undone.
+        If bgWorker.IsBusy Then
+            TabCtrl.SelectedIndex = PreTab : Return
         End If
 
         If PreTab >= 0 Then
