@@ -258,7 +258,7 @@ Public Class CustWin
                 If Not BlocksOverlapCheck(bd_copy, FreqAry) Then Exit Sub
                 att = bknd_edit.Attributes("Tx")
                 If att Is Nothing Then
-                    att = XDoc.CreateAttribute("Tx") : att.Value = String.Format("{0},{1}", FreqAry(0), FreqAry(1)) : bknd_edit.Attributes.Append(att)
+                    att = XDoc.CreateAttribute("Tx") : att.Value = String.Format("{0},{1}", FreqAry(0).ToString(CultureInfo.CreateSpecificCulture("en-US")), FreqAry(1).ToString(CultureInfo.CreateSpecificCulture("en-US"))) : bknd_edit.Attributes.Append(att)
                 Else
                     bknd_edit.Attributes("Tx").Value = String.Format("{0},{1}", FreqAry(0).ToString(CultureInfo.CreateSpecificCulture("en-US")), FreqAry(1).ToString(CultureInfo.CreateSpecificCulture("en-US")))
                 End If
@@ -271,7 +271,7 @@ Public Class CustWin
                 If Not BlocksOverlapCheck(bd_copy, FreqAry) Then Exit Sub
                 att = bknd_edit.Attributes("Rx")
                 If att Is Nothing Then
-                    att = XDoc.CreateAttribute("Rx") : att.Value = String.Format("{0},{1}", FreqAry(0), FreqAry(1)) : bknd_edit.Attributes.Append(att)
+                    att = XDoc.CreateAttribute("Rx") : att.Value = String.Format("{0},{1}", FreqAry(0).ToString(CultureInfo.CreateSpecificCulture("en-US")), FreqAry(1).ToString(CultureInfo.CreateSpecificCulture("en-US"))) : bknd_edit.Attributes.Append(att)
                 Else
                     bknd_edit.Attributes("Rx").Value = String.Format("{0},{1}", FreqAry(0).ToString(CultureInfo.CreateSpecificCulture("en-US")), FreqAry(1).ToString(CultureInfo.CreateSpecificCulture("en-US")))
                 End If
@@ -333,10 +333,10 @@ Public Class CustWin
         Dim MinFreq As Double = -1
         With nd
             Dim att As XmlAttribute = .Attributes("Tx")
-            If Not att Is Nothing Then MinFreq = Convert.ToDouble(att.Value.Split(","c)(0))
+            If Not att Is Nothing Then MinFreq = Convert.ToDouble(att.Value.Split(","c)(0), CultureInfo.CreateSpecificCulture("en-US"))
             att = .Attributes("Rx")
             If Not att Is Nothing Then
-                Dim rxFreq As Double = Convert.ToDouble(att.Value.Split(","c)(0))
+                Dim rxFreq As Double = Convert.ToDouble(att.Value.Split(","c)(0), CultureInfo.CreateSpecificCulture("en-US"))
                 If MinFreq = -1 Then MinFreq = rxFreq Else MinFreq = Math.Min(MinFreq, rxFreq)
             End If
         End With
@@ -410,7 +410,7 @@ Public Class CustWin
             Dim att As Xml.XmlAttribute = bknd.Attributes("Tx")
             If Not att Is Nothing Then
                 TRxFreqs = att.Value.Split(","c)
-                Dim TyStart As Double = Convert.ToDouble(TRxFreqs(0)), TyStop As Double = Convert.ToDouble(TRxFreqs(1))
+                Dim TyStart As Double = Convert.ToDouble(TRxFreqs(0), CultureInfo.CreateSpecificCulture("en-US")), TyStop As Double = Convert.ToDouble(TRxFreqs(1), CultureInfo.CreateSpecificCulture("en-US"))
                 ' Ranges that only touch do not overlap. For example, 1920~1980 and 1980~2000
                 ' pass, because the start of one equals the stop of the other.
                 If Not (TyStart >= Stop_r Or TyStop <= Start) Then
@@ -420,7 +420,7 @@ Public Class CustWin
             att = bknd.Attributes("Rx")
             If Not att Is Nothing Then
                 TRxFreqs = att.Value.Split(","c)
-                Dim RxStart As Double = Convert.ToDouble(TRxFreqs(0)), RxStop As Double = Convert.ToDouble(TRxFreqs(1))
+                Dim RxStart As Double = Convert.ToDouble(TRxFreqs(0), CultureInfo.CreateSpecificCulture("en-US")), RxStop As Double = Convert.ToDouble(TRxFreqs(1), CultureInfo.CreateSpecificCulture("en-US"))
                 If Not (RxStart >= Stop_r Or RxStop <= Start) Then
                     MsgBox(String.Format("Range '{0}~{1}' and Range '{2}~{3}' overlap!", Start, Stop_r, RxStart, RxStop), MsgBoxStyle.Information) : Return False
                 End If
@@ -602,16 +602,16 @@ Public Class CustWin
             Dim deltaTR As Double = 0, ny As Double
             With XDoc.LastChild.ChildNodes(tbIndex).ChildNodes(bdIndex).ChildNodes(bkIndex)
                 If Not (.Attributes("Tx") Is Nothing Or .Attributes("Rx") Is Nothing) Then
-                    Dim y1 As Double = Convert.ToDouble(.Attributes("Tx").Value.Split(","c)(1))
-                    Dim y2 As Double = Convert.ToDouble(.Attributes("Rx").Value.Split(","c)(1))
+                    Dim y1 As Double = Convert.ToDouble(.Attributes("Tx").Value.Split(","c)(1), CultureInfo.CreateSpecificCulture("en-US"))
+                    Dim y2 As Double = Convert.ToDouble(.Attributes("Rx").Value.Split(","c)(1), CultureInfo.CreateSpecificCulture("en-US"))
                     deltaTR = y2 - y1
                     If deltaTR <> 0 Then
                         Try
-                            ny = Convert.ToDouble(txbksp.Text) : If ny + deltaTR < 0 Then Exit Sub
+                            ny = Convert.ToDouble(txbksp.Text, CultureInfo.CreateSpecificCulture("en-US")) : If ny + deltaTR < 0 Then Exit Sub
                         Catch ex As Exception
                             Exit Sub
                         End Try
-                        rxbksp.Text = CStr(ny + deltaTR)
+                        rxbksp.Text = (ny + deltaTR).ToString(CultureInfo.CreateSpecificCulture("en-US"))
                     End If
                 End If
             End With
@@ -627,16 +627,16 @@ Public Class CustWin
             Dim deltaTR As Double = 0, ny As Double
             With XDoc.LastChild.ChildNodes(tbIndex).ChildNodes(bdIndex).ChildNodes(bkIndex)
                 If Not (.Attributes("Tx") Is Nothing Or .Attributes("Rx") Is Nothing) Then
-                    Dim y1 As Double = Convert.ToDouble(.Attributes("Tx").Value.Split(","c)(0))
-                    Dim y2 As Double = Convert.ToDouble(.Attributes("Rx").Value.Split(","c)(0))
+                    Dim y1 As Double = Convert.ToDouble(.Attributes("Tx").Value.Split(","c)(0), CultureInfo.CreateSpecificCulture("en-US"))
+                    Dim y2 As Double = Convert.ToDouble(.Attributes("Rx").Value.Split(","c)(0), CultureInfo.CreateSpecificCulture("en-US"))
                     deltaTR = y2 - y1
                     If deltaTR <> 0 Then
                         Try
-                            ny = Convert.ToDouble(txbkst.Text) : If ny + deltaTR < 0 Then Exit Sub
+                            ny = Convert.ToDouble(txbkst.Text, CultureInfo.CreateSpecificCulture("en-US")) : If ny + deltaTR < 0 Then Exit Sub
                         Catch ex As Exception
                             Exit Sub
                         End Try
-                        rxbkst.Text = CStr(ny + deltaTR)
+                        rxbkst.Text = (ny + deltaTR).ToString(CultureInfo.CreateSpecificCulture("en-US"))
                     End If
                 End If
             End With
