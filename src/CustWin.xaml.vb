@@ -245,7 +245,9 @@ Public Class CustWin
             Dim bknd As XmlNode = XDoc.LastChild.ChildNodes(tbIndex).ChildNodes(bdIndex).ChildNodes(bkIndex)
             Dim att As XmlAttribute
 
-            Dim bknd_edit As XmlNode = XDoc.LastChild.ChildNodes(tbIndex).ChildNodes(bdIndex).ChildNodes(bkIndex)
+            ' The edit is made on a copy that replaces the block only after every check passes, so
+            ' an early exit leaves the document unchanged.
+            Dim bknd_edit As XmlNode = bknd.Clone()
             ' The comparison copy leaves out the edited block, so the block is not rejected for
             ' overlapping its own old ranges.
             Dim bd_copy As XmlNode = XDoc.LastChild.ChildNodes(tbIndex).ChildNodes(bdIndex).Clone()
@@ -278,6 +280,7 @@ Public Class CustWin
             Else
                 att = bknd_edit.Attributes("Rx") : If Not att Is Nothing Then bknd_edit.Attributes.Remove(att)
             End If
+            bknd.ParentNode.ReplaceChild(bknd_edit, bknd) : bknd = bknd_edit
             bknd_edit = Nothing
             BlockNodeSort(XDoc.LastChild.ChildNodes(tbIndex).ChildNodes(bdIndex))
             lvBlocks.ItemsSource = XDoc.LastChild.ChildNodes(tbIndex).ChildNodes(bdIndex).ChildNodes
