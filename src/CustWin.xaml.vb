@@ -477,6 +477,8 @@ Public Class CustWin
         Dim tt As ListView = TryCast(e.Source, ListView)
         If Not tt Is Nothing Then
             Dim item As ListViewItem = CType(tt.ContainerFromElement(e.OriginalSource), ListViewItem)
+            ' As in DragEnter, only band data dropped on an existing tab is taken.
+            If (item Is Nothing) Or Not e.Data.GetDataPresent("banddata") Then Exit Sub
             Dim i As Integer = tt.ItemContainerGenerator.IndexFromContainer(item)
             Dim bdnd As XmlNode = CType(e.Data.GetData("banddata"), Xml.XmlNode)
             Dim sBdNm As String = bdnd.Attributes("name").Value, sTbNm = XDoc.LastChild.ChildNodes(i).Attributes("name").Value
@@ -536,6 +538,8 @@ Public Class CustWin
         Dim tt As ListView = TryCast(e.Source, ListView)
         If Not tt Is Nothing Then
             Dim item As ListViewItem = CType(tt.ContainerFromElement(e.OriginalSource), ListViewItem)
+            ' As in DragEnter, only block data dropped on an existing band is taken.
+            If (item Is Nothing) Or Not e.Data.GetDataPresent("blockdata") Then Exit Sub
             Dim i As Integer = tt.ItemContainerGenerator.IndexFromContainer(item)
             ' Dropping a block onto the band it came from is ignored. Blocks can only be dropped
             ' onto bands of the tab on display.
