@@ -15,7 +15,7 @@ Public Class CustWin
     ''' <summary>
     ''' Indexes of the current tab, band and block selections; -1 means nothing is selected.
     ''' </summary>
-    Dim tbIndex As Integer, bdIndex As Integer, bkIndex As Integer
+    Dim tbIndex As Integer = -1, bdIndex As Integer = -1, bkIndex As Integer = -1
     ''' <summary>
     ''' Both list views share this point as the drag origin.
     ''' </summary>
@@ -146,8 +146,9 @@ Public Class CustWin
     End Sub
 
     Private Sub AddBand_Click(sender As Object, e As System.Windows.RoutedEventArgs)
-        ' The new band is appended unsorted; it moves into order at the next ReflashBand.
-        If bdName.Text <> "" And bdType.Text <> "" Then
+        ' The new band is appended unsorted; it moves into order at the next ReflashBand. It needs
+        ' a selected tab.
+        If tbIndex >= 0 And bdName.Text <> "" And bdType.Text <> "" Then
             Dim bdnd As XmlNode = XDoc.CreateElement("Band") : Dim att As XmlAttribute
             att = XDoc.CreateAttribute("name") : att.Value = bdName.Text : bdnd.Attributes.Append(att)
             att = XDoc.CreateAttribute("type") : att.Value = bdType.Text : bdnd.Attributes.Append(att)
@@ -189,8 +190,9 @@ Public Class CustWin
     End Sub
 
     Private Sub AddBlock_Click(sender As Object, e As System.Windows.RoutedEventArgs)
-        ' At least one complete pair is needed, either Tx start and stop or Rx start and stop.
-        If Not ((txbkst.Text = "" Or txbksp.Text = "") And (rxbkst.Text = "" Or rxbksp.Text = "")) Then
+        ' A band must be selected, and at least one complete pair is needed, either Tx start and
+        ' stop or Rx start and stop.
+        If bdIndex >= 0 And Not ((txbkst.Text = "" Or txbksp.Text = "") And (rxbkst.Text = "" Or rxbksp.Text = "")) Then
             Dim bknd As XmlNode = XDoc.CreateElement("Block") : Dim att As XmlAttribute
             att = XDoc.CreateAttribute("name") : att.Value = bkName.Text : bknd.Attributes.Append(att)
             Dim FreqAry() As Double
