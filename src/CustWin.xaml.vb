@@ -386,12 +386,12 @@ Public Class CustWin
         Try
             txStart = Convert.ToDouble(st, CultureInfo.CreateSpecificCulture("en-US")) : If txStart <= 0 Then Throw New Exception
         Catch ex As Exception
-            MsgBox(String.Format("{0} is not valid frequency!", txStart), MsgBoxStyle.Information) : Return Nothing
+            MsgBox(String.Format("{0} is not valid frequency!", st), MsgBoxStyle.Information) : Return Nothing
         End Try
         Try
             txStop = Convert.ToDouble(sp, CultureInfo.CreateSpecificCulture("en-US")) : If txStop <= 0 Then Throw New Exception
         Catch ex As Exception
-            MsgBox(String.Format("{0} is not valid frequency!", txStop), MsgBoxStyle.Information) : Return Nothing
+            MsgBox(String.Format("{0} is not valid frequency!", sp), MsgBoxStyle.Information) : Return Nothing
         End Try
         If txStop = txStart Then
             MsgBox(String.Format("Span of Range '{0}~{1}' is zero!", txStart, txStop), MsgBoxStyle.Information) : Return Nothing
