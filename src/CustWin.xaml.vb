@@ -688,8 +688,10 @@ Public Class CustWin
             tbName = InputBox("Please enter new tab name:", "Duplicate tab", tbName)
             If tbName <> "" Then
                 Dim newNd As XmlNode = tbnd.Clone : newNd.Attributes("name").Value = tbName
-                ' The copy is placed directly after its source tab.
+                ' The copy is placed directly after its source tab, so the index of a loaded tab
+                ' after it grows by one.
                 XDoc.LastChild.InsertAfter(newNd, tbnd)
+                If tbIndex < LoadTabIdx Then LoadTabIdx += 1
                 ReflashTab()
             End If
         End If
