@@ -81,9 +81,9 @@ Public Class CustWin
         Dim xmlStd As New XmlDocumentEncrypt : xmlStd.Load(StdBandFile)
         cbStd.ItemsSource = xmlStd.LastChild.ChildNodes : cbStd.SelectedIndex = -1 : cbStd.ToolTip = "Select Standard Band"
 
-        Dim cnt As GridViewColumnCollection = CType(lvBands.View, GridView).Columns
+        Dim columns As GridViewColumnCollection = CType(lvBands.View, GridView).Columns
         ' The Name column takes the width left by the other two columns, less 30.
-        cnt(0).Width = lvBands.ActualWidth - cnt(1).ActualWidth - cnt(2).ActualWidth - 30
+        columns(0).Width = lvBands.ActualWidth - columns(1).ActualWidth - columns(2).ActualWidth - 30
         ' These handlers are attached in code, after the first load, so they can be detached while
         ' a block's stored values are shown.
         AddHandler txbkst.TextChanged, AddressOf txbkst_TextChanged
@@ -382,25 +382,25 @@ Public Class CustWin
     ''' Both values must parse as en-US numbers greater than 0, and they must differ.
     ''' </summary>
     Private Function FreqStrCheck(st As String, sp As String) As Double()
-        Dim txStart, txStop As Double
+        Dim startFreq, stopFreq As Double
         Try
-            txStart = Convert.ToDouble(st, CultureInfo.CreateSpecificCulture("en-US")) : If txStart <= 0 Then Throw New Exception
+            startFreq = Convert.ToDouble(st, CultureInfo.CreateSpecificCulture("en-US")) : If startFreq <= 0 Then Throw New Exception
         Catch ex As Exception
             MsgBox(String.Format("{0} is not valid frequency!", st), MsgBoxStyle.Information) : Return Nothing
         End Try
         Try
-            txStop = Convert.ToDouble(sp, CultureInfo.CreateSpecificCulture("en-US")) : If txStop <= 0 Then Throw New Exception
+            stopFreq = Convert.ToDouble(sp, CultureInfo.CreateSpecificCulture("en-US")) : If stopFreq <= 0 Then Throw New Exception
         Catch ex As Exception
             MsgBox(String.Format("{0} is not valid frequency!", sp), MsgBoxStyle.Information) : Return Nothing
         End Try
-        If txStop = txStart Then
-            MsgBox(String.Format("Span of Range '{0}~{1}' is zero!", txStart, txStop), MsgBoxStyle.Information) : Return Nothing
-        ElseIf txStop < txStart Then
+        If stopFreq = startFreq Then
+            MsgBox(String.Format("Span of Range '{0}~{1}' is zero!", startFreq, stopFreq), MsgBoxStyle.Information) : Return Nothing
+        ElseIf stopFreq < startFreq Then
             ' Reversed input is accepted and swapped, so "2170","2110" becomes {2110, 2170}. Start
             ' is always below stop afterwards.
-            Dim tmpd As Double = txStop : txStop = txStart : txStart = tmpd
+            Dim tmpd As Double = stopFreq : stopFreq = startFreq : startFreq = tmpd
         End If
-        Return New Double() {txStart, txStop}
+        Return New Double() {startFreq, stopFreq}
     End Function
 
     Private Function BlocksOverlapCheck(nd As XmlNode, Freqs As Double()) As Boolean
@@ -415,11 +415,11 @@ Public Class CustWin
             Dim att As Xml.XmlAttribute = bknd.Attributes("Tx")
             If Not att Is Nothing Then
                 TRxFreqs = att.Value.Split(","c)
-                Dim TyStart As Double = Convert.ToDouble(TRxFreqs(0), CultureInfo.CreateSpecificCulture("en-US")), TyStop As Double = Convert.ToDouble(TRxFreqs(1), CultureInfo.CreateSpecificCulture("en-US"))
+                Dim TxStart As Double = Convert.ToDouble(TRxFreqs(0), CultureInfo.CreateSpecificCulture("en-US")), TxStop As Double = Convert.ToDouble(TRxFreqs(1), CultureInfo.CreateSpecificCulture("en-US"))
                 ' Ranges that only touch do not overlap. For example, 1920~1980 and 1980~2000
                 ' pass, because the start of one equals the stop of the other.
-                If Not (TyStart >= Stop_r Or TyStop <= Start) Then
-                    MsgBox(String.Format("Range '{0}~{1}' and Range '{2}~{3}' overlap!", Start, Stop_r, TyStart, TyStop), MsgBoxStyle.Information) : Return False
+                If Not (TxStart >= Stop_r Or TxStop <= Start) Then
+                    MsgBox(String.Format("Range '{0}~{1}' and Range '{2}~{3}' overlap!", Start, Stop_r, TxStart, TxStop), MsgBoxStyle.Information) : Return False
                 End If
             End If
             att = bknd.Attributes("Rx")
