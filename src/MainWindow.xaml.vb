@@ -25,7 +25,7 @@ Class MainWindow
     Dim StdBandFile As String = "StdBand"
     Dim OutputFile As String = "PIMLog.txt"
     Public imdorder As Integer
-    Public hx As Integer
+    Public numHits As Integer
     ''' <summary>
     ''' File number used with FileOpen and PrintLine for the log; the worker opens and closes it on
     ''' every run.
@@ -278,14 +278,14 @@ Class MainWindow
         gp.Height = 100
         gp.Width = band.GpWidth
         gp.BorderBrush = Brushes.White
-        Dim NumberList() As Double = {40, 20, 10}
+        Dim RowHeights() As Double = {40, 20, 10}
         Dim gpGrid As Grid = New Grid()
-        For Each num As Double In NumberList
+        For Each num As Double In RowHeights
             gpGrid.RowDefinitions.Add(New RowDefinition() With {.Height = New GridLength(num)})
         Next
         gp.Content = gpGrid
 
-        Dim canvases(NumberList.Length - 1) As Canvas
+        Dim canvases(RowHeights.Length - 1) As Canvas
         For i = 0 To canvases.Length - 1
             canvases(i) = New Canvas()
             gpGrid.Children.Add(canvases(i))
@@ -321,7 +321,7 @@ Class MainWindow
 
             Dim ln As System.Windows.Shapes.Line = New Windows.Shapes.Line() _
             With {.Stroke = Brushes.Black, .StrokeThickness = 1, .StrokeDashArray = dash, _
-                 .X1 = sp, .X2 = sp, .Y1 = lyloc, .Y2 = NumberList(0) + 4}
+                 .X1 = sp, .X2 = sp, .Y1 = lyloc, .Y2 = RowHeights(0) + 4}
             canvases(0).Children.Add(ln)
         Next
 
@@ -339,7 +339,7 @@ Class MainWindow
                 btn.Tag = band.Type.ToString
                 btn.Content = band.BlockList(i).BlockStr
                 btn.Width = band.BlockList(i).TxBand.Width
-                btn.Height = NumberList(1)
+                btn.Height = RowHeights(1)
 
                 Dim bindingR As Binding = New Binding()
                 bindingR.Source = band.BlockList(i)
@@ -376,7 +376,7 @@ Class MainWindow
                     btn2.Tag = band.Type.ToString
                     btn2.Content = band.BlockList(i).BlockStr
                     btn2.Width = band.BlockList(i).RxBand.Width
-                    btn2.Height = NumberList(1)
+                    btn2.Height = RowHeights(1)
 
                     Dim bindingR As Binding = New Binding()
                     bindingR.Source = band.BlockList(i)
@@ -684,8 +684,8 @@ Class MainWindow
 
     ''' <summary>
     ''' Checks every product against every selected receive block. Each overlap is logged with a
-    ''' running number in hx and widens the receive block's hit range. Nothing in IMD means there
-    ''' are no products.
+    ''' running number in numHits and widens the receive block's hit range. Nothing in IMD means
+    ''' there are no products.
     ''' </summary>
     Private Sub CalIMDBlocks(IMD As List(Of IMDBlock), e As System.ComponentModel.DoWorkEventArgs)
         If IMD Is Nothing Then
@@ -700,12 +700,12 @@ Class MainWindow
                     End If
                     ' Same edge rule as WrPl_Click: ranges that only touch do not count.
                     If Not (BandList(i).RxBand.StartFreq >= IMD(j).StopFreq Or BandList(i).RxBand.StopFreq <= IMD(j).StartFreq) Then
-                        hx += 1
+                        numHits += 1
                         Dim olpstart As Double = Math.Max(BandList(i).RxBand.StartFreq, IMD(j).StartFreq)
                         Dim olpstop As Double = Math.Min(BandList(i).RxBand.StopFreq, IMD(j).StopFreq)
                         ' E.g. a product overlapping [1715 1720] of a receive block spanning [1710
                         ' 1730] logs 5 MHz out of 20 MHz.
-                        Dim outstr As String = String.Format("{0}: {1}, overlap {2}, [{3} {4}], Total {5} MHz out of {6} MHz overlapped.", hx, IMD(j).CalStr, BandList(i).BandStr, olpstart, olpstop, olpstop - olpstart, BandList(i).RxBand.StopFreq - BandList(i).RxBand.StartFreq)
+                        Dim outstr As String = String.Format("{0}: {1}, overlap {2}, [{3} {4}], Total {5} MHz out of {6} MHz overlapped.", numHits, IMD(j).CalStr, BandList(i).BandStr, olpstart, olpstop, olpstop - olpstart, BandList(i).RxBand.StopFreq - BandList(i).RxBand.StartFreq)
                         PrintLine(fi, outstr)
 
                         With BandList(i).RxBand
@@ -776,8 +776,8 @@ Class MainWindow
             PrintLine(fi, BandList(i).BandName)
         Next
         PrintLine(fi, "________________________________")
-        ' hx counts hits across all CalIMDBlocks calls of this run.
-        hx = 0
+        ' numHits counts hits across all CalIMDBlocks calls of this run.
+        numHits = 0
 
         Select Case Me.imdorder
             Case Is = 2
@@ -884,8 +884,8 @@ Class MainWindow
             MsgBox("Error:" & e.Error.Message)
             PosCal()
         Else
-            Me.txtnumhits.Text = hx
-            hx = 0
+            Me.txtnumhits.Text = numHits
+            numHits = 0
             PosCal()
 
             Dim totalRxTest As Integer = 0
