@@ -56,29 +56,29 @@ Class XmlDocumentEncrypt
         ' ReadLine drops line ends and WriteLine puts one back, so lines are rejoined with line
         ' breaks.
         While True
-            Dim b = fs.ReadLine
-            If b Is Nothing Then
+            Dim line = fs.ReadLine
+            If line Is Nothing Then
                 Exit While
             End If
             Dim ms As MemoryStream = New MemoryStream()
             Dim sw As StreamWriter = New StreamWriter(ms)
-            sw.WriteLine(b)
+            sw.WriteLine(line)
             sw.Flush()
             ms.Flush()
             ms.Position = 0
             strms.Add(New StreamReader(ms))
         End While
 
-        Dim b2 As String = ""
+        Dim text As String = ""
         For Each s In strms
-            b2 &= s.ReadToEnd
+            text &= s.ReadToEnd
         Next
         fs.Close()
         strms.Clear()
 
         ' With no resolver, external DTDs and entities are not fetched.
         Me.XmlResolver = Nothing
-        Me.LoadXml(String.Format("<root>{0}</root>", Decrypt(b2)))
+        Me.LoadXml(String.Format("<root>{0}</root>", Decrypt(text)))
 
         Return True
 
