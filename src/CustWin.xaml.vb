@@ -230,13 +230,12 @@ Public Class CustWin
         If ndlist.Count = 0 Then
             Return -1
         Else
-            Dim rtn As Integer = -1
             For i As Integer = 0 To ndlist.Count - 1
                 If XbkName(nd) = XbkName(ndlist(i)) Then
                     Return i
                 End If
             Next
-            Return rtn
+            Return -1
         End If
     End Function
     Private Sub EditBlock_Click(sender As Object, e As System.Windows.RoutedEventArgs)
@@ -362,20 +361,18 @@ Public Class CustWin
     End Function
 
     Private Sub BandNodeSort(tbnd As XmlNode)
-        Dim nd As XmlNode = tbnd
-        For j As Integer = 0 To nd.ChildNodes.Count - 2
-            For i As Integer = 0 To nd.ChildNodes.Count - 2 - j
-                If findMinFreqInBdNode(nd.ChildNodes(i)) > findMinFreqInBdNode(nd.ChildNodes(i + 1)) Then
+        For j As Integer = 0 To tbnd.ChildNodes.Count - 2
+            For i As Integer = 0 To tbnd.ChildNodes.Count - 2 - j
+                If findMinFreqInBdNode(tbnd.ChildNodes(i)) > findMinFreqInBdNode(tbnd.ChildNodes(i + 1)) Then
                     ' Both nodes are cloned before swapping because a node cannot sit in two
                     ' places while ReplaceChild runs. This is a bubble sort by each band's lowest
                     ' block frequency.
-                    Dim nd1 As XmlNode = nd.ChildNodes(i).Clone
-                    Dim nd2 As XmlNode = nd.ChildNodes(i + 1).Clone
-                    tbnd.ReplaceChild(nd2, nd.ChildNodes(i)) : tbnd.ReplaceChild(nd1, nd.ChildNodes(i + 1))
+                    Dim nd1 As XmlNode = tbnd.ChildNodes(i).Clone
+                    Dim nd2 As XmlNode = tbnd.ChildNodes(i + 1).Clone
+                    tbnd.ReplaceChild(nd2, tbnd.ChildNodes(i)) : tbnd.ReplaceChild(nd1, tbnd.ChildNodes(i + 1))
                 End If
             Next
         Next
-        nd = Nothing
     End Sub
 
     ''' <summary>

@@ -347,13 +347,11 @@ Class MainWindow
                 If band.Type = BandType.FDD Then
                     bindingR.Path = New PropertyPath("BlockTxEnable", New Object() {})
                     bindingR.Mode = BindingMode.TwoWay
-                    Dim bCvt As BoolToTXBkGdConverter = New BoolToTXBkGdConverter()
-                    bindingR.Converter = bCvt
+                    bindingR.Converter = New BoolToTXBkGdConverter()
                 Else
                     bindingR.Path = New PropertyPath("BlockTDDStatus", New Object() {})
                     bindingR.Mode = BindingMode.TwoWay
-                    Dim bCvt As BoolToTddBkGdConverter = New BoolToTddBkGdConverter()
-                    bindingR.Converter = bCvt
+                    bindingR.Converter = New BoolToTddBkGdConverter()
                 End If
 
                 bindingR.ConverterParameter = band.Type
@@ -382,8 +380,7 @@ Class MainWindow
                     bindingR.Source = band.BlockList(i)
                     bindingR.Path = New PropertyPath("BlockRxEnable", New Object() {})
                     bindingR.Mode = BindingMode.TwoWay
-                    Dim bCvt As BoolToRXBkGdConverter = New BoolToRXBkGdConverter()
-                    bindingR.Converter = bCvt
+                    bindingR.Converter = New BoolToRXBkGdConverter()
 
                     bindingR.ConverterParameter = band.Type
 
