@@ -112,7 +112,6 @@ Public Class CustWin
             Else
                 GpRx.Visibility = Visibility.Visible
             End If
-            bdnd = Nothing
         End If
     End Sub
 
@@ -138,7 +137,6 @@ Public Class CustWin
             Else
                 rxbksp.Text = "" : rxbkst.Text = ""
             End If
-            bknd = Nothing
 
             AddHandler txbkst.TextChanged, AddressOf txbkst_TextChanged
             AddHandler txbksp.TextChanged, AddressOf txbksp_TextChanged
@@ -282,7 +280,6 @@ Public Class CustWin
                 att = bknd_edit.Attributes("Rx") : If Not att Is Nothing Then bknd_edit.Attributes.Remove(att)
             End If
             bknd.ParentNode.ReplaceChild(bknd_edit, bknd) : bknd = bknd_edit
-            bknd_edit = Nothing
             BlockNodeSort(XDoc.LastChild.ChildNodes(tbIndex).ChildNodes(bdIndex))
             lvBlocks.ItemsSource = XDoc.LastChild.ChildNodes(tbIndex).ChildNodes(bdIndex).ChildNodes
             lvBlocks.SelectedIndex = FindNode(XDoc.LastChild.ChildNodes(tbIndex).ChildNodes(bdIndex).ChildNodes, bknd)

@@ -59,7 +59,6 @@ Class MainWindow
                         bk.BlockList.Clear()
                     Next
                 End If
-                bd = Nothing
             Next
             Me.BandInfoList = Nothing
         End If
@@ -140,7 +139,6 @@ Class MainWindow
                 xdf.Save(Me.BandInfoFile)
             End If
 
-            xdf = Nothing
             ' Handlers are still detached here, so this selection does not trigger a Reset;
             ' LoadTab is called directly instead.
             TabCtrl.SelectedIndex = tabIdx
@@ -248,7 +246,6 @@ Class MainWindow
             verstr = String.Format(" -- StdBand Ver {0}", stdver)
         End If
         Me.Title = String.Format("Second to Fifth Order Passive Intermodulation (PIM) Calculator Ver. {0}.{1}.{2} (build {3}){4}", ver.Major, ver.Minor, ver.Build, ver.Revision, verstr)
-        ver = Nothing
         LoadGUI(BandInfoFile, 0)
     End Sub
 
