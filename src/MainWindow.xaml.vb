@@ -490,20 +490,20 @@ Class MainWindow
 
         Dim bx As Button = TryCast(e.Source, Button)
         ' While the worker runs, a click would clear BandList and the hit counts it reads.
-        If bx Is Nothing = False AndAlso Not bgWorker.IsBusy Then
+        If bx IsNot Nothing AndAlso Not bgWorker.IsBusy Then
             If bx.Tag = "FDD" Then
                 ' Compared by reference, so the toggle advances only if the converters return the
                 ' Brushes instances themselves.
-                If CType(bx.Background, SolidColorBrush) Is Brushes.SpringGreen Then
+                If bx.Background Is Brushes.SpringGreen Then
                     bx.Background = Brushes.White
                 Else
                     bx.Background = Brushes.SpringGreen
                 End If
             Else
                 ' Cycles SpringGreen, LightSeaGreen, LightBlue and back.
-                If CType(bx.Background, SolidColorBrush) Is Brushes.SpringGreen Then
+                If bx.Background Is Brushes.SpringGreen Then
                     bx.Background = Brushes.LightSeaGreen
-                ElseIf CType(bx.Background, SolidColorBrush) Is Brushes.LightSeaGreen Then
+                ElseIf bx.Background Is Brushes.LightSeaGreen Then
                     bx.Background = Brushes.LightBlue
                 Else
                     bx.Background = Brushes.SpringGreen
