@@ -20,8 +20,9 @@ Public Class BoolToTXBkGdConverter
         If value Then
             rv = Brushes.SpringGreen
         Else ' false or be ignored
-            ' A missing parameter converts to 0 and gives White; any other number gives LightBlue.
-            If CByte(parameter) = 0 Then
+            ' A missing parameter converts to FDD and gives White; any other band type gives
+            ' LightBlue.
+            If CByte(parameter) = BandType.FDD Then
                 rv = Brushes.White
             Else
                 rv = Brushes.LightBlue
