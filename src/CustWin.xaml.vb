@@ -313,18 +313,18 @@ Public Class CustWin
         ' The keys are each block's lowest frequency. This relies on the overlap check, which
         ' rejects any two ranges that start at the same frequency; a repeated key would make
         ' Dictionary.Add throw.
-        Dim TxFreq As New Dictionary(Of Double, XmlNode)
+        Dim NodeByFreq As New Dictionary(Of Double, XmlNode)
         Dim FreqLst As New List(Of Double)
         For i As Integer = 0 To nd.ChildNodes.Count - 1
             Dim minFreq As Double = findMinFreqInBkNode(nd.ChildNodes(i))
-            TxFreq.Add(minFreq, nd.ChildNodes(i)) : FreqLst.Add(minFreq)
+            NodeByFreq.Add(minFreq, nd.ChildNodes(i)) : FreqLst.Add(minFreq)
         Next
         FreqLst.Sort()
         For i As Integer = 0 To FreqLst.Count - 1
             ' The replacement nodes come from the clone, so after sorting, the band holds new node
             ' objects. Callers must find a block again by its attributes (FindNode), not by
             ' reference.
-            bdnd.ReplaceChild(TxFreq(FreqLst(i)), bdnd.ChildNodes(i))
+            bdnd.ReplaceChild(NodeByFreq(FreqLst(i)), bdnd.ChildNodes(i))
         Next
     End Sub
 
@@ -470,12 +470,12 @@ Public Class CustWin
     End Sub
 
     Private Sub lvTabs_Drop(sender As Object, e As System.Windows.DragEventArgs)
-        Dim tt As ListView = TryCast(e.Source, ListView)
-        If Not tt Is Nothing Then
-            Dim item As ListViewItem = CType(tt.ContainerFromElement(e.OriginalSource), ListViewItem)
+        Dim lv As ListView = TryCast(e.Source, ListView)
+        If Not lv Is Nothing Then
+            Dim item As ListViewItem = CType(lv.ContainerFromElement(e.OriginalSource), ListViewItem)
             ' As in DragEnter, only band data dropped on an existing tab is taken.
             If (item Is Nothing) Or Not e.Data.GetDataPresent("banddata") Then Exit Sub
-            Dim i As Integer = tt.ItemContainerGenerator.IndexFromContainer(item)
+            Dim i As Integer = lv.ItemContainerGenerator.IndexFromContainer(item)
             Dim bdnd As XmlNode = CType(e.Data.GetData("banddata"), Xml.XmlNode)
             Dim sBdNm As String = bdnd.Attributes("name").Value, sTbNm = XDoc.LastChild.ChildNodes(i).Attributes("name").Value
             If MsgBox(String.Format("Copy Band '{0}'", sBdNm) & vbCrLf & _
@@ -492,9 +492,9 @@ Public Class CustWin
         End If
     End Sub
     Private Sub lvTabs_DragEnter(sender As Object, e As System.Windows.DragEventArgs)
-        Dim tt As ListView = TryCast(e.Source, ListView)
-        If Not tt Is Nothing Then
-            Dim item As ListViewItem = CType(tt.ContainerFromElement(e.OriginalSource), ListViewItem)
+        Dim lv As ListView = TryCast(e.Source, ListView)
+        If Not lv Is Nothing Then
+            Dim item As ListViewItem = CType(lv.ContainerFromElement(e.OriginalSource), ListViewItem)
             ' A drop is allowed only over an existing item and only when the drag carries band
             ' data.
             If (item Is Nothing) Or Not e.Data.GetDataPresent("banddata") Then
@@ -506,9 +506,9 @@ Public Class CustWin
     End Sub
 
     Private Sub lvBands_DragEnter(sender As Object, e As System.Windows.DragEventArgs)
-        Dim tt As ListView = TryCast(e.Source, ListView)
-        If Not tt Is Nothing Then
-            Dim item As ListViewItem = CType(tt.ContainerFromElement(e.OriginalSource), ListViewItem)
+        Dim lv As ListView = TryCast(e.Source, ListView)
+        If Not lv Is Nothing Then
+            Dim item As ListViewItem = CType(lv.ContainerFromElement(e.OriginalSource), ListViewItem)
             ' Bands accept only block data; a band cannot be dropped onto another band.
             If (item Is Nothing) Or Not e.Data.GetDataPresent("blockdata") Then
                 e.Effects = DragDropEffects.None
@@ -531,12 +531,12 @@ Public Class CustWin
         Return String.Join(", ", tmp)
     End Function
     Private Sub lvBands_Drop(sender As Object, e As System.Windows.DragEventArgs)
-        Dim tt As ListView = TryCast(e.Source, ListView)
-        If Not tt Is Nothing Then
-            Dim item As ListViewItem = CType(tt.ContainerFromElement(e.OriginalSource), ListViewItem)
+        Dim lv As ListView = TryCast(e.Source, ListView)
+        If Not lv Is Nothing Then
+            Dim item As ListViewItem = CType(lv.ContainerFromElement(e.OriginalSource), ListViewItem)
             ' As in DragEnter, only block data dropped on an existing band is taken.
             If (item Is Nothing) Or Not e.Data.GetDataPresent("blockdata") Then Exit Sub
-            Dim i As Integer = tt.ItemContainerGenerator.IndexFromContainer(item)
+            Dim i As Integer = lv.ItemContainerGenerator.IndexFromContainer(item)
             ' Dropping a block onto the band it came from is ignored. Blocks can only be dropped
             ' onto bands of the tab on display.
             If Not i = bdIndex Then
@@ -602,19 +602,19 @@ Public Class CustWin
     ''' </summary>
     Private Sub txbksp_TextChanged(sender As Object, e As System.Windows.Controls.TextChangedEventArgs)
         If Not (txbksp.Text = "") AndAlso bkIndex >= 0 AndAlso XDoc.LastChild.ChildNodes(tbIndex).ChildNodes(bdIndex).ChildNodes.Count <> 0 Then
-            Dim deltaTR As Double = 0, ny As Double
+            Dim deltaTR As Double = 0, newTx As Double
             With XDoc.LastChild.ChildNodes(tbIndex).ChildNodes(bdIndex).ChildNodes(bkIndex)
                 If Not (.Attributes("Tx") Is Nothing Or .Attributes("Rx") Is Nothing) Then
-                    Dim y1 As Double = Convert.ToDouble(.Attributes("Tx").Value.Split(","c)(1), CultureInfo.CreateSpecificCulture("en-US"))
-                    Dim y2 As Double = Convert.ToDouble(.Attributes("Rx").Value.Split(","c)(1), CultureInfo.CreateSpecificCulture("en-US"))
-                    deltaTR = y2 - y1
+                    Dim storedTx As Double = Convert.ToDouble(.Attributes("Tx").Value.Split(","c)(1), CultureInfo.CreateSpecificCulture("en-US"))
+                    Dim storedRx As Double = Convert.ToDouble(.Attributes("Rx").Value.Split(","c)(1), CultureInfo.CreateSpecificCulture("en-US"))
+                    deltaTR = storedRx - storedTx
                     If deltaTR <> 0 Then
                         Try
-                            ny = Convert.ToDouble(txbksp.Text, CultureInfo.CreateSpecificCulture("en-US")) : If ny + deltaTR < 0 Then Exit Sub
+                            newTx = Convert.ToDouble(txbksp.Text, CultureInfo.CreateSpecificCulture("en-US")) : If newTx + deltaTR < 0 Then Exit Sub
                         Catch ex As Exception
                             Exit Sub
                         End Try
-                        rxbksp.Text = (ny + deltaTR).ToString(CultureInfo.CreateSpecificCulture("en-US"))
+                        rxbksp.Text = (newTx + deltaTR).ToString(CultureInfo.CreateSpecificCulture("en-US"))
                     End If
                 End If
             End With
@@ -627,19 +627,19 @@ Public Class CustWin
     ''' </summary>
     Private Sub txbkst_TextChanged(sender As Object, e As System.Windows.Controls.TextChangedEventArgs)
         If Not (txbkst.Text = "") AndAlso bkIndex >= 0 AndAlso XDoc.LastChild.ChildNodes(tbIndex).ChildNodes(bdIndex).ChildNodes.Count <> 0 Then
-            Dim deltaTR As Double = 0, ny As Double
+            Dim deltaTR As Double = 0, newTx As Double
             With XDoc.LastChild.ChildNodes(tbIndex).ChildNodes(bdIndex).ChildNodes(bkIndex)
                 If Not (.Attributes("Tx") Is Nothing Or .Attributes("Rx") Is Nothing) Then
-                    Dim y1 As Double = Convert.ToDouble(.Attributes("Tx").Value.Split(","c)(0), CultureInfo.CreateSpecificCulture("en-US"))
-                    Dim y2 As Double = Convert.ToDouble(.Attributes("Rx").Value.Split(","c)(0), CultureInfo.CreateSpecificCulture("en-US"))
-                    deltaTR = y2 - y1
+                    Dim storedTx As Double = Convert.ToDouble(.Attributes("Tx").Value.Split(","c)(0), CultureInfo.CreateSpecificCulture("en-US"))
+                    Dim storedRx As Double = Convert.ToDouble(.Attributes("Rx").Value.Split(","c)(0), CultureInfo.CreateSpecificCulture("en-US"))
+                    deltaTR = storedRx - storedTx
                     If deltaTR <> 0 Then
                         Try
-                            ny = Convert.ToDouble(txbkst.Text, CultureInfo.CreateSpecificCulture("en-US")) : If ny + deltaTR < 0 Then Exit Sub
+                            newTx = Convert.ToDouble(txbkst.Text, CultureInfo.CreateSpecificCulture("en-US")) : If newTx + deltaTR < 0 Then Exit Sub
                         Catch ex As Exception
                             Exit Sub
                         End Try
-                        rxbkst.Text = (ny + deltaTR).ToString(CultureInfo.CreateSpecificCulture("en-US"))
+                        rxbkst.Text = (newTx + deltaTR).ToString(CultureInfo.CreateSpecificCulture("en-US"))
                     End If
                 End If
             End With
